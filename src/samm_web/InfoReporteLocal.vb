@@ -281,9 +281,9 @@ Namespace samm_web
                         If p_str_error = "" Then
                             If miscelanea.f_bol_esDBNULL(p_dtr_filaRevision.Item("origenDato_codigo").GetType) Then
                                 ' A null source code is passed as "".
-                                p_dtt_fuente = (New reportes.samm_logica.RFI(a_int_idReporte)).f_dtt_obtenerDataSource(p_dtr_filaRevision.Item("origendato"), "", p_dtt_fuente)
+                                p_dtt_fuente = (New reportes.samm_logica.RFI(a_int_idReporte, p_int_id_usuario)).f_dtt_obtenerDataSource(p_dtr_filaRevision.Item("origendato"), "", p_dtt_fuente)
                             Else
-                                p_dtt_fuente = (New reportes.samm_logica.RFI(a_int_idReporte)).f_dtt_obtenerDataSource(p_dtr_filaRevision.Item("origendato"), p_dtr_filaRevision.Item("origenDato_codigo"), p_dtt_fuente)
+                                p_dtt_fuente = (New reportes.samm_logica.RFI(a_int_idReporte, p_int_id_usuario)).f_dtt_obtenerDataSource(p_dtr_filaRevision.Item("origendato"), p_dtr_filaRevision.Item("origenDato_codigo"), p_dtt_fuente)
                             End If
 
                             ' Names look like "origen2|code". The counter follows each source's
