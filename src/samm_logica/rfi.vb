@@ -924,7 +924,7 @@ Namespace samm_logica
                         t_dtr_aux("cantidadPlaneado") += t_dtr("cantidadPlaneado")
                         t_dtr_aux("ivaPlaneado") += t_dtr("ivaPlaneado") * t_dbl_porcentaje
                         t_dtr_aux("subtotalPlaneado") += t_dtr("subtotalPlaneado") * t_dbl_porcentaje
-                        t_dtr_aux("valorUnitarioPlaneado") = t_dtr_aux("subtotalPlaneado") * t_dbl_porcentaje / IIf(t_dtr_aux("cantidadPlaneado") = 0, 1, t_dtr_aux("cantidadPlaneado"))
+                        t_dtr_aux("valorUnitarioPlaneado") = t_dtr_aux("subtotalPlaneado") / IIf(t_dtr_aux("cantidadPlaneado") = 0, 1, t_dtr_aux("cantidadPlaneado"))
                         t_dtr_aux("totalPlaneado") = t_dtr_aux("subtotalPlaneado") + t_dtr_aux("ivaPlaneado")
                         t_dtr_aux("cantidadEjecutado") += t_dtr("cantidadEjecutado")
                         t_dtr_aux("ivaEjecutado") += t_dtr("ivaEjecutado")
@@ -1052,7 +1052,7 @@ Namespace samm_logica
                 If t_dtt_dinamico.Rows.Count > 0 And t_dtt_total.Rows.Count > 0 Then
                     ' The total is written only on the first row; the other rows keep null in that
                     ' column.
-                    t_dtt_dinamico.Columns.Add("total") : t_dtt_dinamico.Rows(0)("total") = t_dtt_total.Rows(0)("total")
+                    t_dtt_dinamico.Columns.Add("total", GetType(Double)) : t_dtt_dinamico.Rows(0)("total") = t_dtt_total.Rows(0)("total")
                 End If
             ElseIf t_int_tipoPlantilla = 2 Then
                 'Esta instruccion devuelve un valor agregado, se presenta en porcentaje
@@ -1084,7 +1084,7 @@ Namespace samm_logica
                 t_dtt_dinamico = t_dtt_seriesCantidad
             Else
                 'La instruccion no obedece a un indicador se presenta el resultado por serie-tiempo
-
+                t_dtt_dinamico = t_dtt_seriesCantidad
             End If
             t_dtt_dinamico = f_dtt_establecerEJEY(t_dtt_dinamico, p_str_tituloY)
             Return t_dtt_dinamico
@@ -1213,7 +1213,7 @@ Namespace samm_logica
                 If t_dtr("valores").ToString <> DBNull.Value.ToString AndAlso Double.TryParse(t_dtr("valores"), t_dtr("valores")) Then
                     t_dtr("valores") = Math.Round(CDbl(t_dtr("valores")), t_int_numDecimales)
                 End If
-                If t_dtr("total").ToString <> DBNull.Value.ToString AndAlso Double.TryParse(t_dtr("total"), t_dtr("total")) Then
+                If p_dtt.Columns.Contains("total") AndAlso t_dtr("total").ToString <> DBNull.Value.ToString AndAlso Double.TryParse(t_dtr("total"), t_dtr("total")) Then
                     t_dtr("total") = Math.Round(CDbl(t_dtr("total")), t_int_numDecimales)
                 End If
             Next
