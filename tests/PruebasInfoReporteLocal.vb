@@ -15,13 +15,13 @@ Public Class PruebasInfoReporteLocal
     <Fact>
     Sub TipoIndicadorAntesQueTareaAntesQueFormato()
         ' Report 91 is a formato whose code is "tarea"; with an indicator row it is an indicador.
-        tablas.f_dtt_consultar("INSERT INTO rep_reporte VALUES (91, 'Tarea en formato', 'tarea', 1)")
+        tablas.f_dtt_consultar("INSERT INTO rep_reporte VALUES (@p0, @p1, @p2, 1)", 91, "Tarea en formato", "tarea")
         Try
             Assert.Equal(enu_tipoReporte.tarea, f_obj_info(91).a_enu_tipoReporte)
-            tablas.f_dtt_consultar("INSERT INTO rep_indicador (id, id_reporte, indicador_codigo) VALUES (91, 91, '1_u')")
+            tablas.f_dtt_consultar("INSERT INTO rep_indicador (id, id_reporte, indicador_codigo) VALUES (@p0, @p0, @p1)", 91, "1_u")
             Assert.Equal(enu_tipoReporte.indicador, f_obj_info(91).a_enu_tipoReporte)
         Finally
-            tablas.f_dtt_consultar("DELETE FROM rep_indicador WHERE id=91; DELETE FROM rep_reporte WHERE id=91")
+            tablas.f_dtt_consultar("DELETE FROM rep_indicador WHERE id=@p0; DELETE FROM rep_reporte WHERE id=@p0", 91)
         End Try
         Assert.Equal(enu_tipoReporte.formato, f_obj_info(3, "id=1").a_enu_tipoReporte)
     End Sub

@@ -1034,9 +1034,9 @@ Namespace samm_logica
 
             ' Template type 0 (no indicator code, or an empty one) yields an empty table.
             If t_int_tipoPlantilla = 0 Then Return New DataTable
-            ' The per-period table (index 0) is used only for template types other than 3, when it
-            ' has more than one row and the chart type is "lineas" or blank. Otherwise the
-            ' per-series table (index 1) is used.
+            ' For template types 1 and 2, the per-period table (index 0) is used when it has more
+            ' than one row and the chart type is "lineas" or blank. Otherwise the per-series table
+            ' (index 1) is used. Type 3 always presents the per-period table.
             t_bol_esGrafico = t_int_tipoPlantilla <> 3 And t_dtt_seriesCantidad.Rows.Count > 1 And (p_str_tipoGrafico = "lineas" Or p_str_tipoGrafico = "")
 
             t_dbl_total = 0
