@@ -49,8 +49,7 @@ Namespace samm_datos
             p_obj_comando.Parameters.AddWithValue("@id_usuario", p_int_idUsuario)
             p_obj_comando.CommandTimeout = p_int_duracion
             Try
-                Dim p_dts As DataSet = tablas.f_dts_ejecutar(p_obj_comando)
-                p_dtt = If(p_dts.Tables.Count > 0, p_dts.Tables(0), New DataTable)
+                p_dtt = tablas.f_dtt_ejecutar(p_obj_comando)
                 Return ""
             Catch ex As Exception
                 Return ex.Message

@@ -36,14 +36,20 @@ Namespace samm_datos
         End Function
 
         ''' <summary>
-        ''' Runs the SQL with each value bound as @p0, @p1 and so on, and returns its first result
-        ''' (an empty table when it has none).
+        ''' Runs the SQL with each value bound as @p0, @p1 and so on, and returns its first result.
         ''' </summary>
         Public Shared Function f_dtt_consultar(ByVal p_str_sql As String, ByVal ParamArray p_objV_valores() As Object) As DataTable
             Dim p_obj_comando As New MySqlCommand(p_str_sql)
             For i As Integer = 0 To p_objV_valores.Length - 1
                 p_obj_comando.Parameters.AddWithValue("@p" & i, p_objV_valores(i))
             Next
+            Return f_dtt_ejecutar(p_obj_comando)
+        End Function
+
+        ''' <summary>
+        ''' Runs the command and returns its first result (an empty table when it has none).
+        ''' </summary>
+        Friend Shared Function f_dtt_ejecutar(ByVal p_obj_comando As MySqlCommand) As DataTable
             Dim p_dts As DataSet = f_dts_ejecutar(p_obj_comando)
             Return If(p_dts.Tables.Count > 0, p_dts.Tables(0), New DataTable)
         End Function
