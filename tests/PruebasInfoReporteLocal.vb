@@ -142,5 +142,13 @@ Public Class PruebasInfoReporteLocal
         ' Items already in the kit are left out of their catalogue's row.
         p_dtr = p_dtt.Rows(7)
         Assert.Equal({3.0, 172.5, 57.5, 193.2, 150.0}, {"cantidadPlaneado", "subtotalPlaneado", "valorUnitarioPlaneado", "totalPlaneado", "subtotalEjecutado"}.Select(Function(c) Math.Round(CDbl(p_dtr(c)), 6)))
+        ' With a second item the equipment's unit value is its whole subtotal over its whole quantity.
+        tablas.f_dtt_consultar("INSERT INTO doc_itemDocumento (id, id_documento, id_itemDocumento_superior, id_catalogo, id_tipoCatalogo, id_subtipoCatalogo, itemDocumento, cantidadPlaneado, subtotalPlaneado) VALUES (@p0, 1, 202, 20, 1, 1, @p1, 2, 60)", 205, "Filtro de aceite")
+        Try
+            p_dtt = f_dic_fuentes(f_obj_info(3, "id=1"))("origen1|f_dtt_adecuarItemsCotizacionLanvemex")
+            Assert.Equal((115.0 + 69.0) / 6, CDbl(p_dtt.Rows(4)("valorUnitarioPlaneado")), 9)
+        Finally
+            tablas.f_dtt_consultar("DELETE FROM doc_itemDocumento WHERE id=@p0", 205)
+        End Try
     End Sub
 End Class

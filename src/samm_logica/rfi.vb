@@ -849,12 +849,12 @@ Namespace samm_logica
                             t_dtt.Rows(t_int_idx_item_nuevo)("cantidadPlaneado") += t_dtr_aux2("cantidadPlaneado")
                             t_dtt.Rows(t_int_idx_item_nuevo)("ivaPlaneado") += t_dtr_aux2("ivaPlaneado") * t_dbl_porcentaje
                             t_dtt.Rows(t_int_idx_item_nuevo)("subtotalPlaneado") += t_dtr_aux2("subtotalPlaneado") * t_dbl_porcentaje
-                            t_dtt.Rows(t_int_idx_item_nuevo)("valorUnitarioPlaneado") += t_dtt.Rows(t_int_idx_item_nuevo)("subtotalPlaneado") / IIf(t_dtr_aux2("cantidadPlaneado") = 0, 1, t_dtr_aux2("cantidadPlaneado"))
+                            t_dtt.Rows(t_int_idx_item_nuevo)("valorUnitarioPlaneado") = t_dtt.Rows(t_int_idx_item_nuevo)("subtotalPlaneado") / IIf(t_dtt.Rows(t_int_idx_item_nuevo)("cantidadPlaneado") = 0, 1, t_dtt.Rows(t_int_idx_item_nuevo)("cantidadPlaneado"))
                             t_dtt.Rows(t_int_idx_item_nuevo)("totalPlaneado") += t_dtr_aux2("totalPlaneado") * t_dbl_porcentaje
                             t_dtt.Rows(t_int_idx_item_nuevo)("cantidadEjecutado") += t_dtr_aux2("cantidadEjecutado")
                             t_dtt.Rows(t_int_idx_item_nuevo)("ivaEjecutado") += t_dtr_aux2("ivaEjecutado")
                             t_dtt.Rows(t_int_idx_item_nuevo)("subtotalEjecutado") += t_dtr_aux2("subtotalEjecutado")
-                            t_dtt.Rows(t_int_idx_item_nuevo)("valorUnitarioEjecutado") += t_dtt.Rows(t_int_idx_item_nuevo)("subtotalEjecutado") / IIf(t_dtr_aux2("cantidadEjecutado") = 0, 1, t_dtr_aux2("cantidadEjecutado"))
+                            t_dtt.Rows(t_int_idx_item_nuevo)("valorUnitarioEjecutado") = t_dtt.Rows(t_int_idx_item_nuevo)("subtotalEjecutado") / IIf(t_dtt.Rows(t_int_idx_item_nuevo)("cantidadEjecutado") = 0, 1, t_dtt.Rows(t_int_idx_item_nuevo)("cantidadEjecutado"))
                             t_dtt.Rows(t_int_idx_item_nuevo)("totalEjecutado") += t_dtr_aux2("totalEjecutado")
                         ElseIf t_dtr_aux2("id_tipocatalogo") = enu_tipoCatalogo.kitActividades Then
                             t_dtt.Rows(t_int_idx_item_nuevo)("puntos") += t_dtr_aux2("cantidadPlaneado")
