@@ -28,9 +28,10 @@ Public Class PruebasInfoReporteLocal
 
     <Fact>
     Sub FormatoQuitaElIdDeReferencia()
-        ' Dropped in a formato with more filters, unless the id is a parametroTotal.
-        Assert.Equal({"anio"}, f_obj_info(5, "id=7", "anio=2026").a_objV_filtros.Cast(Of rep_campoReporte).Select(Function(c) c.a_str_campoReporte))
-        Assert.Equal(2, f_obj_info(4, "id=1", "id_equipo=1").a_objV_filtros.Count)
+        ' The first of two id filters is dropped in a formato, unless an id is a parametroTotal.
+        Assert.Equal({"7", "2026"}, f_obj_info(5, "id=5", "id=7", "anio=2026").a_objV_filtros.Cast(Of rep_campoReporte).Select(Function(c) c.getA_str_valor))
+        Assert.Equal(2, f_obj_info(5, "id=7", "anio=2026").a_objV_filtros.Count)
+        Assert.Equal(3, f_obj_info(4, "id=1", "id=2", "id_equipo=1").a_objV_filtros.Count)
         Assert.Equal(1, f_obj_info(3, "id=1").a_objV_filtros.Count)
         Assert.Equal(1, f_obj_info(2, "dias=5").a_objV_filtros.Count)
     End Sub

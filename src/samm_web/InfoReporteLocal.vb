@@ -199,7 +199,7 @@ Namespace samm_web
             ' Worked out once before the loop; the id filter is kept when any "id" filter is
             ' marked parametroTotal.
             Dim p_bol_eliminar As Boolean = f_bol_quitarID()
-            If m_obj_repReporte.a_bol_esFormato And m_objV_filtros.Count > 1 Then
+            If m_obj_repReporte.a_bol_esFormato And m_objV_filtros.Cast(Of rep_campoReporte).Count(Function(c) c.a_str_campoReporte = "id") > 1 Then
                 Dim p_obj_campoReporte As rep_campoReporte
                 For i = 0 To m_objV_filtros.Count - 1
                     p_obj_campoReporte = m_objV_filtros(i)
