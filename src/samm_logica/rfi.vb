@@ -252,7 +252,7 @@ Namespace samm_logica
                             ' lands in column "5". Adding a column before the day columns would
                             ' shift every count.
                             rowBase(CDate(rowItem("fecha_ff")).Day) += 1
-                            rowBase("mes") = CDate(rowItem("fecha_ff")).Month
+                            rowBase("mes") = CDate(rowItem("fecha_ff")).Month & "-" & CDate(rowItem("fecha_ff")).Year
                             bol = 5
                         End If
                     Next
@@ -293,7 +293,7 @@ Namespace samm_logica
                     For Each rowBase In t_dtt.Rows
                         If rowBase("equipo") = rowItem("equipo") Then
                             rowBase(CDate(rowItem("fecha_ff")).Day) += 1
-                            rowBase("mes") = CDate(rowItem("fecha_ff")).Month
+                            rowBase("mes") = CDate(rowItem("fecha_ff")).Month & "-" & CDate(rowItem("fecha_ff")).Year
                             bol = 5
                         End If
                     Next
@@ -584,11 +584,11 @@ Namespace samm_logica
                 If t_dtt_documentoAtributo.Rows(0)("opcion").ToString.Split("_").Length = 2 Then
                     If t_dtt_documentoAtributo.Rows(0)("opcion").split("_")(0) = "F" Then
                         ' The option code has the form "F_<percent>". Example: "F_15" gives a
-                        ' factor of 1.15. The dot is replaced by a comma before CDbl, which parses
-                        ' using the current culture. Any other prefix, or a code that does not
-                        ' split into exactly two parts, leaves the factor at 1. Only the first
-                        ' attribute row is read.
-                        t_dbl_porcentaje = 1 + CDbl(t_dtt_documentoAtributo.Rows(0)("opcion").split("_")(1).Replace(".", ",")) / 100
+                        ' factor of 1.15. A comma is read as a decimal point, so "F_12.5" and
+                        ' "F_12,5" both give 1.125 in any culture. Any other prefix, or a code that
+                        ' does not split into exactly two parts, leaves the factor at 1. Only the
+                        ' first attribute row is read.
+                        t_dbl_porcentaje = 1 + Double.Parse(CStr(t_dtt_documentoAtributo.Rows(0)("opcion").split("_")(1)).Replace(",", "."), Globalization.CultureInfo.InvariantCulture) / 100
                     Else
                         t_dbl_porcentaje = 1
                     End If
