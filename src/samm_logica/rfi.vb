@@ -328,26 +328,20 @@ Namespace samm_logica
                 t_dat_fecha = New Date(Today.Year, Integer.Parse(p_int_mes.Split("-")(0)), 1)
             End If
 
-            Dim t_str_retornoMes As String
-            t_str_retornoMes = Format(t_dat_fecha, "MMMM").Substring(0, 3).ToUpper & " - " & t_dat_fecha.Year
-
-            Return t_str_retornoMes
+            Return Format(t_dat_fecha, "MMMM").Substring(0, 3).ToUpper & " - " & t_dat_fecha.Year
         End Function
         ''' <summary>
         ''' Dispatches on the data-source code of the report; a code not listed returns the table
         ''' unchanged.
         ''' </summary>
         Public Function f_dtt_obtenerDataSource(ByVal p_str_origenDato As String, ByVal p_str_codigoOrigenDato As String, ByVal p_dtt As DataTable) As DataTable
-            Dim t_dtt As DataTable
             Select Case p_str_codigoOrigenDato
                 Case "f_dtt_movimientoEquipo"
                     Return Global.samm_logica.Equipo.f_dtt_movimientoEquipo(p_dtt)
                 Case "s_dividirOrigenDato(3)"
-                    t_dtt = s_dividirOrigenDato(p_dtt, 3)
-                    Return t_dtt
+                    Return s_dividirOrigenDato(p_dtt, 3)
                 Case "s_dividirOrigenDato(2)"
-                    t_dtt = s_dividirOrigenDato(p_dtt, 2)
-                    Return t_dtt
+                    Return s_dividirOrigenDato(p_dtt, 2)
                 Case "f_dtt_crearTablaProgramacionAnual"
                     Return Me.f_dtt_crearTablaProgramacionAnual(p_dtt)
                 Case "f_dtt_adecuarItemsCotizacionLanvemex"
@@ -503,16 +497,12 @@ Namespace samm_logica
         ''' Dispatches on the table name; any other table is returned unchanged.
         ''' </summary>
         Public Shared Function f_dtt_obtenerSubDataSource(ByVal p_dtt As DataTable) As DataTable
-            Dim t_dtt As DataTable
             If p_dtt.TableName = "rep_variablesMedicionXOT" Then
-                t_dtt = s_dividirOrigenDato(p_dtt, 3)
-                Return t_dtt
+                Return s_dividirOrigenDato(p_dtt, 3)
             ElseIf p_dtt.TableName = "rep_especificacionesTecnicasXOT" Then
-                t_dtt = s_dividirOrigenDato(p_dtt, 3)
-                Return t_dtt
+                Return s_dividirOrigenDato(p_dtt, 3)
             ElseIf p_dtt.TableName = "rep_checkListXOT" Then
-                t_dtt = s_dividirOrigenDato(p_dtt, 2)
-                Return t_dtt
+                Return s_dividirOrigenDato(p_dtt, 2)
             ElseIf p_dtt.TableName = "rep_programacionSemanal" Then
                 Return programacionSemanal(p_dtt)
             End If
@@ -648,7 +638,6 @@ Namespace samm_logica
 
             Dim t_str_nombre_subtipoCatalogo As String = New cat_subtipoCatalogo(t_int, -1).a_str_subtipoCatalogo
 
-            t_dtt_kit = New DataTable
             t_dtt_kit = t_dtv.ToTable.Copy
 
             t_dtv_aux = New DataView(cat_detalleTempario.f_dttcat_detalleTemparios("", "", "id,id_catalogo,cat_catalogo_tempario_id_subtipocatalogo,[id_catalogo.tempario],cantidadEstandar,cat_catalogo_id_subtipoCatalogo", "01"), "", "", DataViewRowState.CurrentRows)
@@ -1167,8 +1156,7 @@ Namespace samm_logica
             If p_dtt_serie.Rows.Count < p_int_top Then Return p_dtt_tiempo
             t_intV_series = New ArrayList
             'Obtenemos las series con valor agrecagado maximo
-            t_int = 0 : t_int = p_int_top
-            For t_int = t_int To p_dtt_serie.Rows.Count - 1
+            For t_int = p_int_top To p_dtt_serie.Rows.Count - 1
                 t_intV_series.Add(p_dtt_serie.Rows(t_int)("serie1"))
             Next
             If p_bol_calculaOtros Then
