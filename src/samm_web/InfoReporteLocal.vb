@@ -140,9 +140,9 @@ Namespace samm_web
                     Dim p_dtr_fila As DataRow = p_dtt_arch.Rows(p_dtt_arch.Rows.Count - 1)
                     p_str_repReporte = p_dtr_fila.Item("nombrePDF")
 
-                    Return String.Concat(p_str_repReporte)
+                    Return p_str_repReporte
                 Else
-                    Return String.Concat(p_str_valor)
+                    Return p_str_valor
                 End If
             End Get
         End Property
